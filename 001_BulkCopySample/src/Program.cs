@@ -40,9 +40,9 @@ namespace BulkCopySample
                 bc.DestinationTableName = destinationTableName;
 
                 // Explicitly map columns.
-                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(1, "Name"));
-                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(2, "DateCreated"));
-                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(3, "Value"));
+                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(0, "Name"));
+                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(1, "DateCreated"));
+                bc.ColumnMappings.Add(new SqlCeBulkCopyColumnMapping(2, "Value"));
 
                 // Perform the bulk insert.
                 bc.WriteToServer(localData);

@@ -5,6 +5,7 @@ using System.Web;
 using System.Web.Mvc;
 using DaltaNo.Models;
 using System.Data;
+using System.Data.Entity;
 
 namespace DaltaNo.Controllers
 {
