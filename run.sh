@@ -1,9 +1,10 @@
 #!/bin/bash
 # Installs what is missing, starts the stand-in database, builds, then does what $1 names:
-# test (every test), sample (001_BulkCopySample).
+# test (every test), sample (001_BulkCopySample), importer (003_WindowsApplication1, on Xvfb
+# where there is no display).
 set -e
 cd "$(dirname "$0")"
-packages="mono-complete mariadb-server xvfb xauth nginx-light mono-fastcgi-server4 libmono-system-web-mvc3.0-cil"
+packages="mono-complete mariadb-server xvfb xauth xdotool nginx-light mono-fastcgi-server4 libmono-system-web-mvc3.0-cil"
 missing=$(for p in $packages; do dpkg -s $p >/dev/null 2>&1 || echo $p; done)
 if [ -n "$missing" ]; then
     apt-get update -q
@@ -12,6 +13,7 @@ fi
 stubs/start-db.sh
 dotnet build -v q -nologo Samples.slnx
 case "$1" in
-    test) dotnet test --no-build Samples.slnx ;;
+    test) xvfb-run -a dotnet test --no-build Samples.slnx ;;
     sample) mono 001_BulkCopySample/src/bin/Debug/net48/BulkCopySample.exe ;;
+    importer) $([ -n "$DISPLAY" ] || echo xvfb-run -a) mono 003_WindowsApplication1/src/bin/Debug/net48/WindowsApplication1.exe ;;
 esac
