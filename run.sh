@@ -1,7 +1,7 @@
 #!/bin/bash
 # Installs what is missing, starts the stand-in database, builds, then does what $1 names:
-# test (every test), sample (001_BulkCopySample), importer (003_WindowsApplication1, on Xvfb
-# where there is no display).
+# test (every test, the site's on a new database), sample (001_BulkCopySample), site (002_DaltaNo),
+# importer (003_WindowsApplication1, on Xvfb where there is no display).
 set -e
 cd "$(dirname "$0")"
 packages="mono-complete mariadb-server xvfb xauth xdotool nginx-light mono-fastcgi-server4 libmono-system-web-mvc3.0-cil"
@@ -13,7 +13,13 @@ fi
 stubs/start-db.sh
 dotnet build -v q -nologo Samples.slnx
 case "$1" in
-    test) xvfb-run -a dotnet test --no-build Samples.slnx ;;
+    test)
+        mariadb -e "DROP DATABASE IF EXISTS DaltaNo"
+        002_DaltaNo/site.sh start
+        trap '002_DaltaNo/site.sh stop' EXIT
+        # -noreset: an X server that resets when its last client leaves refuses the next one now and then.
+        xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test --no-build Samples.slnx ;;
     sample) mono 001_BulkCopySample/src/bin/Debug/net48/BulkCopySample.exe ;;
+    site) 002_DaltaNo/site.sh start && echo "The site runs at http://127.0.0.1:${PORT:-8080}/" ;;
     importer) $([ -n "$DISPLAY" ] || echo xvfb-run -a) mono 003_WindowsApplication1/src/bin/Debug/net48/WindowsApplication1.exe ;;
 esac

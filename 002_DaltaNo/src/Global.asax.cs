@@ -39,7 +39,7 @@ namespace DaltaNo
 
 
             //Database Initialization Code (All Models inside this Project)
-            Database.SetInitializer<OrderDbContext>(new DropCreateDatabaseIfModelChanges<OrderDbContext>());
+            Database.SetInitializer<OrderDbContext>(new OrdersInitializer());
 
         }
     }
