@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Net;
+using System.Text;
 using System.Text.RegularExpressions;
 using Xunit;
 
@@ -70,6 +71,29 @@ namespace DaltaNo.Tests
             var id = Id();
             Assert.Contains("Are you sure", Get("Home/Delete/" + id));
             Assert.DoesNotContain(product, Post("Home/Delete/" + id, ""));
+        }
+
+        [Fact]
+        public void UploadedOrdersShowInTheList()
+        {
+            var id = new Random().Next(1000000, 2000000);
+            client.Headers[HttpRequestHeader.ContentType] = "multipart/form-data; boundary=part";
+            var page = client.UploadString(Site + "Upload/Upload", "--part\r\nContent-Disposition: form-data; name=\"csv\"; filename=\"orders.csv\"\r\n\r\n"
+                + "OrderId,OrderDate,ProductsOrdered,SKU,qty\r\n" + id + ",2011-06-02 10:00," + product + ",SKU-3,3\r\n"
+                + (id + 1) + ",6/3/2011 11:30,second " + product + ",SKU-4,4\r\n--part--\r\n");
+            Assert.Contains("Completed", page);
+            var index = Get("");
+            Assert.Contains("/Home/Details/" + id, index);
+            Assert.Contains("second " + product, index);
+        }
+
+        [Fact]
+        public void AsyncUploadSavesTheFileAndReturnsItsName()
+        {
+            var file = Path.GetTempFileName();
+            File.WriteAllText(file, product);
+            Assert.Equal("test.csv", Encoding.UTF8.GetString(client.UploadFile(Site + "Upload/AsyncUpload", file)));
+            Assert.Equal(product, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/uploads/test.csv")));
         }
 
         [Fact]
