@@ -4,7 +4,7 @@
 # importer (003_WindowsApplication1, on Xvfb where there is no display).
 set -e
 cd "$(dirname "$0")"
-packages="curl mono-complete mariadb-server xvfb xauth xdotool nginx-light mono-fastcgi-server4 libmono-system-web-mvc3.0-cil"
+packages="curl mono-complete xvfb xauth xdotool nginx-light mono-fastcgi-server4 libmono-system-web-mvc3.0-cil"
 missing=$(for p in $packages; do dpkg -s $p >/dev/null 2>&1 || echo $p; done)
 if [ -n "$missing" ]; then
     apt-get update -q
