@@ -13,7 +13,8 @@ namespace ErikEJ.SqlCe
     [Flags]
     public enum SqlCeBulkCopyOptions
     {
-        KeepNulls = 1
+        KeepNulls = 1,
+        UseTransaction = 2
     }
 
     public class SqlCeBulkCopyColumnMapping
@@ -74,7 +75,7 @@ namespace ErikEJ.SqlCe
         }
 
         // Without mappings, source column i goes to the table's column i. A row that fails throws;
-        // the rows before it stay.
+        // the rows before it stay, unless UseTransaction makes the write all or nothing.
         public void WriteToServer(IDataReader reader)
         {
             using (var connection = new SqlCeConnection(connectionString))
@@ -91,6 +92,8 @@ namespace ErikEJ.SqlCe
                         types.Add(columns.GetFieldType(i));
                     }
                 }
+                var transaction = (options & SqlCeBulkCopyOptions.UseTransaction) != 0 ? connection.Inner.BeginTransaction() : null;
+                command.Inner.Transaction = transaction;
                 while (reader.Read())
                 {
                     var mappings = ColumnMappings.Count > 0 ? ColumnMappings
@@ -111,6 +114,7 @@ namespace ErikEJ.SqlCe
                         + string.Join(", ", targets.Select((target, i) => "@p" + i)) + ")";
                     command.ExecuteNonQuery();
                 }
+                transaction?.Commit();
             }
         }
 

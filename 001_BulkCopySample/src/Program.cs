@@ -32,7 +32,7 @@ namespace BulkCopySample
 
             if (useTransaction)
             {
-                options = options | SqlCeBulkCopyOptions.KeepNulls;
+                options = options | SqlCeBulkCopyOptions.UseTransaction;
             }
 
             using (SqlCeBulkCopy bc = new SqlCeBulkCopy(connectionString, options))

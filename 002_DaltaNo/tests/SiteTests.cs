@@ -88,12 +88,13 @@ namespace DaltaNo.Tests
         }
 
         [Fact]
-        public void AsyncUploadSavesTheFileAndReturnsItsName()
+        public void AsyncUploadSavesEachFileUnderANameOfItsOwn()
         {
             var file = Path.GetTempFileName();
             File.WriteAllText(file, product);
-            Assert.Equal("test.csv", Encoding.UTF8.GetString(client.UploadFile(Site + "Upload/AsyncUpload", file)));
-            Assert.Equal(product, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/uploads/test.csv")));
+            var name = Encoding.UTF8.GetString(client.UploadFile(Site + "Upload/AsyncUpload", file));
+            Assert.NotEqual(name, Encoding.UTF8.GetString(client.UploadFile(Site + "Upload/AsyncUpload", file)));
+            Assert.Equal(product, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/uploads", name)));
         }
 
         [Fact]

@@ -30,6 +30,7 @@ Public Class Form1
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return False
         End Try
 
 
@@ -68,6 +69,8 @@ Public Class Form1
 
             Try
                 sqlcecmd.Parameters.Clear()
+                sqlcecmd.CommandText = "DELETE FROM [import_et];"
+                sqlcecmd.ExecuteNonQuery()
 
                 FileLineCount = Linecount(files(i))
                 Dim a As Long = FileLineCount
@@ -88,6 +91,7 @@ Public Class Form1
                     MsgBox("There was a problem with the import. Record count: " & RecordCount & " | Line count: " & a - 1)
                     sqlbulk2.Close()
                     sqlbulk.Close()
+                    conengine.Close()
                     Return False
 
                 Else
@@ -126,10 +130,10 @@ Public Class Form1
 
                                 sqlcecmd.CommandText = "DELETE FROM tblETData WHERE (((DATES)<=@maxDate And (DATES)>=@minDate));"
                                 sqlcecmd.ExecuteNonQuery()
-                                sqlbulk2.WriteToServer(dt)
 
 
                             End If
+                            sqlbulk2.WriteToServer(dt)
                         Else
                             MsgBox("The data you are trying to import is already included in the Hydrologic Engine Dataset.")
                         End If

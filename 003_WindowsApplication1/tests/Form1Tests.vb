@@ -31,10 +31,18 @@ Public Class Form1Tests
     End Function
 
     ' Runs Form1's import on a thread of its own, as Button1 does, closes each message box that it
-    ' raises and returns their texts (Mono's message box keeps its text in msgbox_text).
+    ' raises and returns their texts (Mono's message box keeps its text in msgbox_text). An exception
+    ' that leaves the import, which would end the program, fails the test.
     Private Function Import(ByVal ParamArray files() As String) As List(Of String)
         Dim load As MethodInfo = GetType(Form1).GetMethod("load_et_csv", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Dim importthread As New Thread(Sub() load.Invoke(form, New Object() {files}))
+        Dim failure As Exception = Nothing
+        Dim importthread As New Thread(Sub()
+                                           Try
+                                               load.Invoke(form, New Object() {files})
+                                           Catch ex As TargetInvocationException
+                                               failure = ex.InnerException
+                                           End Try
+                                       End Sub)
         Dim messages As New List(Of String)
         importthread.Start()
         Do While importthread.IsAlive
@@ -44,6 +52,7 @@ Public Class Form1Tests
             Next
             Thread.Sleep(100)
         Loop
+        Assert.Null(failure)
         Return messages
     End Function
 
@@ -79,5 +88,18 @@ Public Class Form1Tests
         Dim messages As List(Of String) = Import(EtFile("blank.csv", 1, 2, 5.5, blankLineAt:=3), EtFile("after.csv", 3, 3, 5.5))
         Assert.StartsWith("There was a problem with the import", Assert.Single(messages))
         Assert.Equal(0L, Query("SELECT COUNT(*) FROM tblETData"))
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatTblETDataRefusesIsReported()
+        Dim file As String = EtFile("nodate.csv", 1, 2, 5.5)
+        System.IO.File.WriteAllText(file, System.IO.File.ReadAllText(file).Replace("1,2011-06-01,", "1,,"))
+        Assert.Contains("Dates", Assert.Single(Import(file)))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingDatabaseIsReportedAndEndsTheImport()
+        form.ConnectionString = "Data Source=" & Path.Combine(Path.GetTempPath(), "missing.sdf")
+        Assert.Contains("missing", Assert.Single(Import(EtFile("a.csv", 1, 1, 5.5))))
     End Sub
 End Class

@@ -34,7 +34,7 @@ namespace DaltaNo.Controllers
                 filename = Request.Files["csv"].FileName;
 
                 // using a csvreader library to upload the csv into the database
-                using (CsvReader csv = new CsvReader(new StreamReader(Server.MapPath("~/App_Data/uploads/test.csv")), true))
+                using (CsvReader csv = new CsvReader(new StreamReader(Server.MapPath("~/App_Data/uploads/" + guid)), true))
                 {
                     using (SqlCeBulkCopy bulk = new SqlCeBulkCopy(ConfigurationManager.ConnectionStrings["OrderDBContext"].ConnectionString))
                     {

@@ -1,3 +1,4 @@
+using System;
 using System.Web;
 using System.IO;
 using System.Web.Hosting;
@@ -10,7 +11,7 @@ namespace DaltaNo.Models
 
         public string SaveUploadedFile(HttpPostedFileBase fileBase)
         {
-            var fileName = Path.GetFileName("test.csv");
+            var fileName = Guid.NewGuid() + ".csv";
             fileBase.SaveAs(GetDiskLocation(fileName));
 
             return fileName;
