@@ -2,7 +2,6 @@
 // members that this repository calls. It hands on to MySql.Data against the MariaDB server that
 // start-db.sh starts: "Data Source=<folder>\<name>.sdf;..." means the database <name> on the server
 // and login of the SQLCE_SERVER setting; any other connection string goes to MySql.Data as it is.
-using System.ComponentModel;
 using System.Text.RegularExpressions;
 using MySql.Data.MySqlClient;
 
@@ -59,10 +58,5 @@ namespace System.Data.SqlServerCe
         public int ExecuteNonQuery() => Inner.ExecuteNonQuery();
 
         public object ExecuteScalar() => Inner.ExecuteScalar();
-    }
-
-    // Form1 makes one and disposes it, and uses nothing else of it.
-    public class SqlCeDataAdapter : Component
-    {
     }
 }

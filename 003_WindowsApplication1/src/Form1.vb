@@ -16,7 +16,6 @@ Public Class Form1
         Dim ImportPercent As Integer
         Dim FileLineCount As Long
         Dim sqlcecmd As New SqlCeCommand
-        Dim sqlcemd As New SqlCeDataAdapter
         Dim dt As New DataTable
         Dim sqlbulk As New ErikEJ.SqlCe.SqlCeBulkCopy(ConnectionString)
         Dim sqlbulk2 As New ErikEJ.SqlCe.SqlCeBulkCopy(ConnectionString)
@@ -155,7 +154,6 @@ Public Class Form1
             End Try
 
             dt.Dispose()
-            sqlcemd.Dispose()
 
         Next
         sqlbulk2.Close()
