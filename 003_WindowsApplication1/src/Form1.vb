@@ -72,10 +72,7 @@ Public Class Form1
                 sqlcecmd.ExecuteNonQuery()
 
                 FileLineCount = Linecount(files(i))
-                Dim a As Long = FileLineCount
 
-
-                dt = New DataTable
                 ' The header names must match the source names mapped into both bulk copies.
                 dt = FileHelpers.CsvEngine.CsvToDataTable(files(i), "importet", ","c, True)
                 sqlbulk.WriteToServer(dt)
@@ -86,8 +83,8 @@ Public Class Form1
                 ' The file's first line is a header that CsvToDataTable turns into column names,
                 ' so a file of 101 lines should give 100 staged records. On a mismatch the
                 ' remaining files are skipped and False is returned.
-                If RecordCount + 1 <> a Then
-                    MsgBox("There was a problem with the import. Record count: " & RecordCount & " | Line count: " & a - 1)
+                If RecordCount + 1 <> FileLineCount Then
+                    MsgBox("There was a problem with the import. Record count: " & RecordCount & " | Line count: " & FileLineCount - 1)
                     sqlbulk2.Close()
                     sqlbulk.Close()
                     conengine.Close()
@@ -122,7 +119,7 @@ Public Class Form1
                         ' A stored count equal to this file's record count is taken as already
                         ' imported. Otherwise any stored rows in the span are deleted and the file
                         ' is written again.
-                        If datecount <> a - 1 Then
+                        If datecount <> FileLineCount - 1 Then
 
 
                             If datecount > 0 Then
@@ -197,12 +194,9 @@ Public Class Form1
     ''' <summary>
     ''' Reads the whole file, so the count includes the header line.
     ''' </summary>
-    Public Function Linecount(ByVal File As String) As Long
+    Public Function Linecount(ByVal FilePath As String) As Long
 
-        Dim allRowsArray() As String = System.IO.File.ReadAllLines(File)
-        Dim lineTotal As Long = allRowsArray.Length
-
-        Return lineTotal
+        Return File.ReadAllLines(FilePath).Length
 
     End Function
 
