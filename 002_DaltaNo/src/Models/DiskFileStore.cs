@@ -19,7 +19,7 @@ namespace DaltaNo.Models
 
         private string GetDiskLocation(string identifier)
         {
-            return Path.Combine(_uploadsFolder, identifier.ToString());
+            return Path.Combine(_uploadsFolder, identifier);
         }
     }
 }
