@@ -36,7 +36,7 @@ namespace DaltaNo.Controllers
                 // using a csvreader library to upload the csv into the database
                 using (CsvReader csv = new CsvReader(new StreamReader(Server.MapPath("~/App_Data/uploads/" + guid)), true))
                 {
-                    using (SqlCeBulkCopy bulk = new SqlCeBulkCopy(ConfigurationManager.ConnectionStrings["OrderDBContext"].ConnectionString))
+                    using (SqlCeBulkCopy bulk = new SqlCeBulkCopy(ConfigurationManager.ConnectionStrings["OrderDbContext"].ConnectionString))
                     {
                         bulk.DestinationTableName = "orderDatas";
                         bulk.WriteToServer(csv);
